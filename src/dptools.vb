@@ -36,22 +36,23 @@ Public Class dptools
             '加入POST參數
             Dim byteArray() As Byte = Encoding.UTF8.GetBytes(postDataBuilder.ToString())
             request.ContentLength = byteArray.Length
-            request.GetRequestStream().Write(byteArray, 0, byteArray.Length)
-            Dim response As HttpWebResponse = request.GetResponse()
-            Dim reader As New StreamReader(response.GetResponseStream())
-            '取得處理結果
-            Dim result As String = reader.ReadToEnd()
-            Dim msgid As String = ""
-            If Trim(result).Length > 0 Then
-                Dim arrResult() As String = Split(Trim(result), vbCrLf)
-                ' The status is read from the third CRLF-separated line of the reply. A reply with
-                ' fewer lines throws, which is caught, so the call returns "error".
-                msgid = Trim(arrResult(2).ToString().Replace("statuscode=", ""))
-                respcode = msgid.ToString()
-            Else
-                respcode = "error"
-            End If
-            response.Close()
+            Using reqstream As Stream = request.GetRequestStream()
+                reqstream.Write(byteArray, 0, byteArray.Length)
+            End Using
+            Using response As HttpWebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+                '取得處理結果
+                Dim result As String = reader.ReadToEnd()
+                Dim msgid As String = ""
+                If Trim(result).Length > 0 Then
+                    Dim arrResult() As String = Split(Trim(result), vbCrLf)
+                    ' The status is read from the third CRLF-separated line of the reply. A reply with
+                    ' fewer lines throws, which is caught, so the call returns "error".
+                    msgid = Trim(arrResult(2).ToString().Replace("statuscode=", ""))
+                    respcode = msgid.ToString()
+                Else
+                    respcode = "error"
+                End If
+            End Using
         Catch ex As Exception
             ' A network failure or an HTTP error status also ends here, so callers only see
             ' "error".
@@ -86,23 +87,24 @@ Public Class dptools
             '加入POST參數
             Dim byteArray() As Byte = Encoding.UTF8.GetBytes(postDataBuilder.ToString())
             request.ContentLength = byteArray.Length
-            request.GetRequestStream().Write(byteArray, 0, byteArray.Length)
-            Dim response As HttpWebResponse = request.GetResponse()
-            Dim reader As New StreamReader(response.GetResponseStream())
-            '取得處理結果
-            Dim leftpoint As Integer
-            Dim result As String = reader.ReadToEnd()
-            If Trim(result).Length > 0 Then
-                Dim arrResult() As String = Split(Trim(result), vbCrLf)
-                ' Val reads only the leading number, so text that is not a number gives "0", not
-                ' "error". CInt rounds half to even, so 12.5 gives 12. A count too large for
-                ' Integer throws and returns "error".
-                leftpoint = CInt(Val(arrResult(0).ToString().Replace("AccountPoint=", "")))
-                respcdoe = Trim(leftpoint.ToString())
-            Else
-                respcdoe = "error"
-            End If
-            response.Close()
+            Using reqstream As Stream = request.GetRequestStream()
+                reqstream.Write(byteArray, 0, byteArray.Length)
+            End Using
+            Using response As HttpWebResponse = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+                '取得處理結果
+                Dim leftpoint As Integer
+                Dim result As String = reader.ReadToEnd()
+                If Trim(result).Length > 0 Then
+                    Dim arrResult() As String = Split(Trim(result), vbCrLf)
+                    ' Val reads only the leading number, so text that is not a number gives "0", not
+                    ' "error". CInt rounds half to even, so 12.5 gives 12. A count too large for
+                    ' Integer throws and returns "error".
+                    leftpoint = CInt(Val(arrResult(0).ToString().Replace("AccountPoint=", "")))
+                    respcdoe = Trim(leftpoint.ToString())
+                Else
+                    respcdoe = "error"
+                End If
+            End Using
             Return respcdoe
         Catch ex As Exception
             Return "error"
