@@ -64,10 +64,10 @@ Public Class dptools
     '取得剩餘點數
     Public Function SmQuery(ByVal purl As String, ByVal puser As String, ByVal ppwd As String, ByVal ptime As Integer, chkcode As String) As String
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 'TSL1.2
-        Dim respcdoe As String = ""
+        Dim respcode As String = ""
         If chkcode<>"56500" Then
-            respcdoe = "error"
-            Return respcdoe
+            respcode = "error"
+            Return respcode
         End If
         Dim strurl As String = purl
         Try
@@ -100,12 +100,12 @@ Public Class dptools
                     ' "error". CInt rounds half to even, so 12.5 gives 12. A count too large for
                     ' Integer throws and returns "error".
                     leftpoint = CInt(Val(arrResult(0).ToString().Replace("AccountPoint=", "")))
-                    respcdoe = Trim(leftpoint.ToString())
+                    respcode = Trim(leftpoint.ToString())
                 Else
-                    respcdoe = "error"
+                    respcode = "error"
                 End If
             End Using
-            Return respcdoe
+            Return respcode
         Catch ex As Exception
             Return "error"
         End Try
